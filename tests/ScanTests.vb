@@ -11,18 +11,11 @@ Public Class ScanTests
         Return Math.Abs(CInt(c.R) - c.G) < 8 AndAlso Math.Abs(CInt(c.G) - c.B) < 8
     End Function
 
-    Private Shared Function OpenPerson(ByVal ssn As String) As Window
-        Dim w As New Window
-        w.Type(w.Form.tbSSNNmbr, ssn)
-        w.Type(w.Form.tbMemberNo, "42")
-        Return w
-    End Function
-
     <Fact>
     Public Sub ScanColorAddsEachPageInColour()
         m_Client.Reset()
         m_Client.AddPages("ID Scanner", Color.Blue, Color.Red)
-        Using w As Window = OpenPerson("201-00-0001")
+        Using w As Window = Window.Open("201-00-0001")
             w.Click(w.Form.btScanColor)
             Assert.Equal("2/2", w.Form.tbPageNmbr.Text)
             Assert.True(w.Form.btSave.Enabled)
@@ -37,7 +30,7 @@ Public Class ScanTests
     Public Sub ScanGrayscaleAddsGreyPages()
         m_Client.Reset("Scanners/IDDuplex", "1")
         m_Client.AddPages("ID Scanner", Color.Blue)
-        Using w As Window = OpenPerson("201-00-0002")
+        Using w As Window = Window.Open("201-00-0002")
             w.Click(w.Form.btScanGrayscale)
             Assert.Equal("1/1", w.Form.tbPageNmbr.Text)
             Using page As Bitmap = w.Current()
@@ -53,7 +46,7 @@ Public Class ScanTests
     Public Sub ScannerFaultsAreShown()
         m_Client.Reset()
         Directory.CreateDirectory(Path.Combine(m_Client.ScannerFolder, "ID Scanner"))
-        Using w As Window = OpenPerson("201-00-0003")
+        Using w As Window = Window.Open("201-00-0003")
             w.Click(w.Form.btScanColor)
             Assert.Equal({Global.RentaLor.ScanErrorHandler(-4)}, w.Closer.Messages)
             Assert.Equal("0/0", w.Form.tbPageNmbr.Text)
@@ -61,7 +54,7 @@ Public Class ScanTests
         ' A scanner name the library does not have: the source never opens.
         m_Client.Reset("Scanners/ScanID", "Other Scanner")
         m_Client.AddPages("ID Scanner", Color.Blue)
-        Using w As Window = OpenPerson("201-00-0003")
+        Using w As Window = Window.Open("201-00-0003")
             w.Click(w.Form.btScanColor)
             Assert.Equal({Global.RentaLor.ScanErrorHandler(-3)}, w.Closer.Messages)
             Assert.Equal("0/0", w.Form.tbPageNmbr.Text)
@@ -72,7 +65,7 @@ Public Class ScanTests
     Public Sub StxScannerFeedsOneDocumentAtATime()
         m_Client.Reset("Scanners/ScanID", "Excella (STX)", "Scanners/IDScanTimeout", "200")
         m_Client.AddPages("Excella", Color.Green, Color.Red)
-        Using w As Window = OpenPerson("201-00-0004")
+        Using w As Window = Window.Open("201-00-0004")
             w.Click(w.Form.btScanColor)
             Assert.Equal("1/1", w.Form.tbPageNmbr.Text)
             w.Click(w.Form.btScanGrayscale)
@@ -90,7 +83,7 @@ Public Class ScanTests
     Public Sub CustomScanTakesThePlacedRegion()
         m_Client.Reset("ScanID/ScanRegion", "0, 0, 64, 32", "ScanID/IsScanColor", "False")
         m_Client.AddPages("ID Scanner", Color.Blue)
-        Using w As Window = OpenPerson("201-00-0005")
+        Using w As Window = Window.Open("201-00-0005")
             w.Click(w.Form.btCustomScan)
             Assert.Equal("1/1", w.Form.tbPageNmbr.Text)
             Using page As Bitmap = w.Current()

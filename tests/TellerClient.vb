@@ -113,12 +113,14 @@ End Class
 
 ''' <summary>
 ''' Answers the message boxes and dialogs the program opens while a test runs: records their text,
-''' answers Yes/OK or No/Cancel as set, and presses Scan in the custom scan dialog.
+''' answers Yes/OK or No/Cancel as set, opens the file set in the file dialog and presses Scan in the
+''' custom scan dialog.
 ''' </summary>
 Public Class DialogCloser
     Implements IDisposable
     Public ReadOnly Messages As New List(Of String)
     Public Answer As DialogResult = DialogResult.OK
+    Public FileToOpen As String = ""
     Private WithEvents m_Timer As New Timer With {.Interval = 50}
 
     Public Sub New()
@@ -134,6 +136,10 @@ Public Class DialogCloser
             ElseIf TypeOf f Is Global.RentaLor.ExitCancel AndAlso f.Visible Then
                 Messages.Add(CType(f, Global.RentaLor.ExitCancel).lblMessage.Text)
                 f.DialogResult = Answer
+            ElseIf f.GetType().Name = "DialogForm" AndAlso f.Visible Then
+                ' The file dialog: its file name box is the empty combo box.
+                f.Controls.OfType(Of ComboBox)().First(Function(c) c.Text = "" AndAlso c.GetType() Is GetType(ComboBox)).Text = FileToOpen
+                f.Controls.OfType(Of Button)().First(Function(b) b.Text = "Open").PerformClick()
             ElseIf TypeOf f Is Global.RentaLor.CustomScan AndAlso f.Visible Then
                 CType(f, Global.RentaLor.CustomScan).OK_Button.PerformClick()
             End If
@@ -156,6 +162,14 @@ Friend Class Window
         Form.Show()
         Application.DoEvents()
     End Sub
+
+    ''' <summary>A new window with a person opened: the SSN and the member number typed, each with Enter.</summary>
+    Public Shared Function Open(ByVal ssn As String) As Window
+        Dim w As New Window
+        w.Type(w.Form.tbSSNNmbr, ssn)
+        w.Type(w.Form.tbMemberNo, "42")
+        Return w
+    End Function
 
     ''' <summary>Types the text into the box and presses Enter, as the form's key handlers see it.</summary>
     Public Sub Type(ByVal box As TextBox, ByVal text As String)
