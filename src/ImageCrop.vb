@@ -72,6 +72,17 @@ Friend Class ImageCrop
 
     Private m_Image() As Byte
 
+    ''' <summary>
+    ''' The image's resolution. An image that carries none, as JPEG encoders that write no density
+    ''' leave it, counts as being at the screen's.
+    ''' </summary>
+    Private Function ResolutionOf(ByVal img As Image) As SizeF
+        If img.HorizontalResolution > 0 AndAlso img.VerticalResolution > 0 Then
+            Return New SizeF(img.HorizontalResolution, img.VerticalResolution)
+        End If
+        Return New SizeF(PictureBox1.CreateGraphics.DpiX, PictureBox1.CreateGraphics.DpiY)
+    End Function
+
     Public Property SourceImage() As Byte()
         Get
             Return m_Image
@@ -101,10 +112,10 @@ Friend Class ImageCrop
                         ' This shows the image at its physical size: pixels times screen DPI
                         ' divided by image DPI. A 1200 px wide scan at 300 dpi on a 96 dpi screen
                         ' becomes 384 px, and m_dScale becomes 0.32.
-                        PictureBox1.Width = PictureBox1.Image.Width * PictureBox1.CreateGraphics.DpiX / PictureBox1.Image.HorizontalResolution
-                        PictureBox1.Height = PictureBox1.Image.Height * PictureBox1.CreateGraphics.DpiY / PictureBox1.Image.VerticalResolution
+                        PictureBox1.Width = PictureBox1.Image.Width * PictureBox1.CreateGraphics.DpiX / ResolutionOf(PictureBox1.Image).Width
+                        PictureBox1.Height = PictureBox1.Image.Height * PictureBox1.CreateGraphics.DpiY / ResolutionOf(PictureBox1.Image).Height
 
-                        m_dScale = PictureBox1.CreateGraphics.DpiX / PictureBox1.Image.HorizontalResolution
+                        m_dScale = PictureBox1.CreateGraphics.DpiX / ResolutionOf(PictureBox1.Image).Width
                     Else
                         PictureBox1.SizeMode = PictureBoxSizeMode.AutoSize
                     End If
@@ -161,7 +172,7 @@ Friend Class ImageCrop
                 ' The bitmap gets the source resolution so that drawing at a point copies source
                 ' pixels 1:1. If the resolutions differed, GDI+ would rescale the copied part by
                 ' their ratio.
-                bmp.SetResolution(img.HorizontalResolution, img.VerticalResolution)
+                bmp.SetResolution(ResolutionOf(img).Width, ResolutionOf(img).Height)
 
                 Dim g As System.Drawing.Graphics = Graphics.FromImage(bmp)
 

@@ -21,6 +21,7 @@ Public Class ImageTests
             Assert.True(w.Form.pnlFace.Visible)
             w.Click(w.Form.btSave)
             Assert.False(w.Form.btSave.Enabled)
+            Assert.Empty(w.Closer.Messages)
         End Using
     End Sub
 
@@ -95,6 +96,7 @@ Public Class ImageTests
             Assert.True(IO.File.Exists(file))
             w.Click(w.Form.btSave)
             Assert.False(IO.File.Exists(file))
+            Assert.Empty(w.Closer.Messages)
         End Using
     End Sub
 
@@ -113,6 +115,10 @@ Public Class ImageTests
             w.Click(w.Form.btRotRight)
             Assert.Equal(New Size(700, 440), w.Current().Size)
             Assert.True(w.Form.btSave.Enabled)
+            ' The turned image can still have its face selected.
+            w.Click(w.Form.btSelectFace)
+            Assert.True(w.Form.pnlFace.Visible)
+            Assert.Empty(w.Closer.Messages)
         End Using
     End Sub
 

@@ -19,6 +19,7 @@ Public Class ScanTests
             w.Click(w.Form.btScanColor)
             Assert.Equal("2/2", w.Form.tbPageNmbr.Text)
             Assert.True(w.Form.btSave.Enabled)
+            Assert.Empty(w.Closer.Messages)
             Using page As Bitmap = w.Current()
                 Assert.Equal(New Size(700, 440), page.Size)
                 Assert.True(page.GetPixel(600, 400).R > 200 AndAlso page.GetPixel(600, 400).B < 60)
@@ -93,6 +94,7 @@ Public Class ScanTests
             End Using
             Assert.Equal(3, Global.RentaLor.My.MySettings.Default.DefaultScanButton)
             Assert.Equal(New Rectangle(0, 0, 64, 32), Global.RentaLor.My.MySettings.Default.ScanRegion)
+            Assert.Empty(w.Closer.Messages)
         End Using
     End Sub
 End Class
