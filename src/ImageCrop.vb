@@ -73,14 +73,15 @@ Friend Class ImageCrop
     Private m_Image() As Byte
 
     ''' <summary>
-    ''' The image's resolution. An image that carries none, as JPEG encoders that write no density
-    ''' leave it, counts as being at the screen's.
+    ''' An image that carries no resolution, as JPEG encoders that write no density leave it, is
+    ''' measured and drawn as a copy at the screen's resolution (a decoded image given a resolution
+    ''' afterwards is not drawn).
     ''' </summary>
-    Private Function ResolutionOf(ByVal img As Image) As SizeF
-        If img.HorizontalResolution > 0 AndAlso img.VerticalResolution > 0 Then
-            Return New SizeF(img.HorizontalResolution, img.VerticalResolution)
-        End If
-        Return New SizeF(PictureBox1.CreateGraphics.DpiX, PictureBox1.CreateGraphics.DpiY)
+    Private Function WithResolution(ByVal img As Image) As Image
+        If img.HorizontalResolution > 0 AndAlso img.VerticalResolution > 0 Then Return img
+        Dim bmp As New Bitmap(img)
+        bmp.SetResolution(PictureBox1.CreateGraphics.DpiX, PictureBox1.CreateGraphics.DpiY)
+        Return bmp
     End Function
 
     Public Property SourceImage() As Byte()
@@ -104,7 +105,7 @@ Friend Class ImageCrop
                     pnlContainer.ScrollControlIntoView(PictureBox1)
 
                     Dim ms As MemoryStream = New MemoryStream(m_Image)
-                    PictureBox1.Image = Image.FromStream(ms)
+                    PictureBox1.Image = WithResolution(Image.FromStream(ms))
 
                     If m_bShowInCorrectResolution Then
                         PictureBox1.SizeMode = PictureBoxSizeMode.Zoom
@@ -112,10 +113,10 @@ Friend Class ImageCrop
                         ' This shows the image at its physical size: pixels times screen DPI
                         ' divided by image DPI. A 1200 px wide scan at 300 dpi on a 96 dpi screen
                         ' becomes 384 px, and m_dScale becomes 0.32.
-                        PictureBox1.Width = PictureBox1.Image.Width * PictureBox1.CreateGraphics.DpiX / ResolutionOf(PictureBox1.Image).Width
-                        PictureBox1.Height = PictureBox1.Image.Height * PictureBox1.CreateGraphics.DpiY / ResolutionOf(PictureBox1.Image).Height
+                        PictureBox1.Width = PictureBox1.Image.Width * PictureBox1.CreateGraphics.DpiX / PictureBox1.Image.HorizontalResolution
+                        PictureBox1.Height = PictureBox1.Image.Height * PictureBox1.CreateGraphics.DpiY / PictureBox1.Image.VerticalResolution
 
-                        m_dScale = PictureBox1.CreateGraphics.DpiX / ResolutionOf(PictureBox1.Image).Width
+                        m_dScale = PictureBox1.CreateGraphics.DpiX / PictureBox1.Image.HorizontalResolution
                     Else
                         PictureBox1.SizeMode = PictureBoxSizeMode.AutoSize
                     End If
@@ -172,7 +173,7 @@ Friend Class ImageCrop
                 ' The bitmap gets the source resolution so that drawing at a point copies source
                 ' pixels 1:1. If the resolutions differed, GDI+ would rescale the copied part by
                 ' their ratio.
-                bmp.SetResolution(ResolutionOf(img).Width, ResolutionOf(img).Height)
+                bmp.SetResolution(WithResolution(img).HorizontalResolution, WithResolution(img).VerticalResolution)
 
                 Dim g As System.Drawing.Graphics = Graphics.FromImage(bmp)
 
