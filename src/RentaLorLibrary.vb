@@ -82,6 +82,8 @@ Public Class RentaLorLibrary
             If Not CheckR7Data(sIdentifierNo, ImagesTable, sState, MemberNo) Then
                 frmScanID.Dispose()
                 frmScanID = Nothing
+                ' No window opened, so the next call may open one.
+                FindWindow.CloseContext(FindWindow.DATA_SLOT_NAME)
                 Exit Sub
             End If
 

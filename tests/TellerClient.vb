@@ -70,6 +70,8 @@ Public Class TellerClient
         For Each source As String In Directory.GetDirectories(ScannerFolder)
             Directory.Delete(source, True)
         Next
+        ' A library call that fails leaves message boxes off for the calls after it.
+        GetType(Global.RentaLor.RentaLorLibrary).GetField("m_bMessagesShow", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, True)
     End Sub
 
     ''' <summary>Image files of the given colours in a source folder of the scanner stand-in: ID cards of 3.5 x 2.2 inches at 96 dpi.</summary>
@@ -163,6 +165,13 @@ Friend Class Window
         Application.DoEvents()
     End Sub
 
+    ''' <summary>The window the document system's library call opens; Form is Nothing when it opens none.</summary>
+    Public Sub New(ByVal identifierNo As String, ByVal images As DataTable)
+        Call New Global.RentaLor.RentaLorLibrary().ShowScanIDWindow(identifierNo, images)
+        Form = Application.OpenForms.OfType(Of Global.RentaLor.RentaLor)().FirstOrDefault(Function(f) Not f.IsDisposed)
+        Application.DoEvents()
+    End Sub
+
     ''' <summary>A new window with a person opened: the SSN and the member number typed, each with Enter.</summary>
     Public Shared Function Open(ByVal ssn As String) As Window
         Dim w As New Window
@@ -200,7 +209,7 @@ Friend Class Window
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If Not Form.IsDisposed Then
+        If Form IsNot Nothing AndAlso Not Form.IsDisposed Then
             GetType(Global.RentaLor.RentaLor).GetField("m_bForceClose", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(Form, True)
             Form.Close()
             Form.Dispose()
