@@ -42,6 +42,23 @@ Public Class ImageTests
     End Sub
 
     <Fact>
+    Public Sub HashedSsnIsWhatIsStored()
+        m_Client.Reset("ScanID/SSNHashed", "1")
+        m_Client.AddPages("ID Scanner", Color.Blue)
+        Using w As Window = Window.Open("401-00-0008")
+            w.Click(w.Form.btScanColor)
+            w.Click(w.Form.btSave)
+            Dim hash As String = Convert.ToBase64String(Security.Cryptography.SHA256.Create().ComputeHash(Text.Encoding.ASCII.GetBytes("401-00-0008")))
+            Assert.Equal(1, w.Form.DatabaseWrapper.LoadImages(hash).Tables(0).Rows.Count)
+            Assert.Equal(0, w.Form.DatabaseWrapper.LoadImages("401-00-0008").Tables(0).Rows.Count)
+        End Using
+        Using w As New Window
+            w.Type(w.Form.tbSSNNmbr, "401-00-0008")
+            Assert.Equal("1/1", w.Form.tbPageNmbr.Text)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub RemovingTheFacesImageRemovesTheFace()
         SaveTwoImagesAndAFace("401-00-0002")
         Using w As New Window
