@@ -44,6 +44,23 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
+    Public Sub UnlinkingTheDocumentFacesImageAsksFirst()
+        m_Client.Reset()
+        Using w As New Window("505-00-0001", Images({TellerClient.CardBytes(Color.Yellow), "DOC-10", "1", ""}, {TellerClient.CardBytes(Color.Red), "DOC-11", "0", ""}))
+            w.Closer.Answer = DialogResult.Cancel
+            w.Form.cbLinkID.Checked = False
+            Application.DoEvents()
+            Assert.Equal({"Unchecking the Link ID to SSN checkbox will remove the cropped image and save all uncommitted changes.  Do you want to proceed?"}, w.Closer.Messages)
+            Assert.True(w.Form.cbLinkID.Checked)
+            Assert.True(w.Form.pnlFace.Visible)
+            w.Closer.Answer = DialogResult.OK
+            w.Form.cbLinkID.Checked = False
+            Application.DoEvents()
+            Assert.False(w.Form.pnlFace.Visible)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SavedDocumentImagesComeBackOnceAndRemovedOnesStayAway()
         m_Client.Reset()
         Dim table As DataTable = Images({TellerClient.CardBytes(Color.Red), "DOC-3", "0", ""}, {TellerClient.CardBytes(Color.Blue), "DOC-4", "0", ""}, {TellerClient.CardBytes(Color.Green), "DOC-5", "0", ""})
