@@ -435,25 +435,34 @@ Module SqlServerStandIn
             For Each face As DataRow In Faces(row)
                 Drop(face)
             Next
-            Dim face1 As DataRow = NewRow(p)
-            face1("ID_pic") = p("Crop_id_pic")
-            face1("Parent_id") = row("ID")
-            face1("RemoteID") = croppedRemoteID
+            AddFace(row, p, croppedRemoteID)
         End If
         Return CInt(row("ID"))
+    End Function
+
+    ''' <summary>A cropped face row: the picture Crop_id_pic, cut from the row given.</summary>
+    Private Sub AddFace(ByVal row As DataRow, ByVal p As Dictionary(Of String, Object), ByVal remoteID As Object)
+        Dim face As DataRow = NewRow(p)
+        face("ID_pic") = p("Crop_id_pic")
+        face("Parent_id") = row("ID")
+        face("RemoteID") = remoteID
+    End Sub
+
+    Private Function MemberNo(ByVal row As DataRow) As String
+        Return If(IsDBNull(row("MemberNo")), "", CStr(row("MemberNo")).Trim())
     End Function
 
     Private Function RunProcedure(ByVal name As String, ByVal p As Dictionary(Of String, Object), ByRef result As DataTable) As Integer
         Select Case name
             Case "SelectMemberIdImages"
                 Dim identifierNo As String = CStr(p("IdentifierNo"))
-                Dim memberNo As String = If(IsDBNull(p("MemberNo")), "", CStr(p("MemberNo")).Trim())
+                Dim memberNumber As String = If(IsDBNull(p("MemberNo")), "", CStr(p("MemberNo")).Trim())
                 Dim rows As List(Of DataRow) = Live().Where(Function(row) CStr(row("IdentifierNo")) = identifierNo).ToList()
                 ' With more than 2 rows under different member numbers, the member number decides.
-                Dim members As List(Of String) = rows.Select(Function(row) If(IsDBNull(row("MemberNo")), "", CStr(row("MemberNo")).Trim())).Where(Function(m) m <> "").Distinct().ToList()
+                Dim members As List(Of String) = rows.Select(Function(row) MemberNo(row)).Where(Function(m) m <> "").Distinct().ToList()
                 If rows.Count > 2 AndAlso members.Count > 1 Then
-                    If memberNo = "" Then Throw New ProcedureError(50000, "The images of this IdentifierNo belong to different member numbers: the MemberNo is needed.")
-                    rows = rows.Where(Function(row) IsDBNull(row("MemberNo")) OrElse CStr(row("MemberNo")).Trim() = "" OrElse CStr(row("MemberNo")).Trim() = memberNo).ToList()
+                    If memberNumber = "" Then Throw New ProcedureError(50000, "The images of this IdentifierNo belong to different member numbers: the MemberNo is needed.")
+                    rows = rows.Where(Function(row) MemberNo(row) = "" OrElse MemberNo(row) = memberNumber).ToList()
                 End If
                 result = m_Rows.Clone()
                 For Each row As DataRow In rows
@@ -463,11 +472,7 @@ Module SqlServerStandIn
             Case "InsertMemberIdImage"
                 Dim row As DataRow = NewRow(p)
                 row("ID_pic") = p("ID_pic")
-                If Not IsDBNull(p("Crop_id_pic")) Then
-                    Dim face As DataRow = NewRow(p)
-                    face("ID_pic") = p("Crop_id_pic")
-                    face("Parent_id") = row("ID")
-                End If
+                If Not IsDBNull(p("Crop_id_pic")) Then AddFace(row, p, DBNull.Value)
                 Return CInt(row("ID"))
             Case "UpdateMemberIdImageByRemoteID"
                 Dim row As DataRow = Live().FirstOrDefault(Function(r) IsDBNull(r("Parent_id")) AndAlso r("RemoteID").Equals(p("RemoteID")))
