@@ -71,6 +71,7 @@ Class DatabaseWrapper
             Return ds
         Catch ex As Exception
             ProcessError("DatabaseWrapper::LoadImages", ex)
+            oConnection.Close()
             ' Only the identifier is logged, after the exception, so the failing lookup can be
             ' traced.
             WriteToLog("DatabaseWrapper::LoadImages", "IdentifierNo:" & IdentifierNo)
@@ -126,6 +127,7 @@ Class DatabaseWrapper
             SaveNewImage = cmd.Parameters("ReturnValue").Value
         Catch ex As Exception
             ProcessError("DatabaseWrapper::SaveNewImage", ex)
+            oConnection.Close()
             SaveNewImage = 0
         End Try
 
@@ -186,6 +188,7 @@ Class DatabaseWrapper
             UpdateImageByDMSDocID = cmd.Parameters("ReturnValue").Value
         Catch ex As Exception
             ProcessError("DatabaseWrapper::SaveNewImage", ex)
+            oConnection.Close()
             UpdateImageByDMSDocID = 0
         End Try
 
@@ -233,6 +236,7 @@ Class DatabaseWrapper
             UpdateImageByID = cmd.Parameters("ReturnValue").Value
         Catch ex As Exception
             ProcessError("DatabaseWrapper::SaveNewImage", ex)
+            oConnection.Close()
             UpdateImageByID = 0
         End Try
 
@@ -294,6 +298,7 @@ Class DatabaseWrapper
             RemoveCroppedImage = cmd.Parameters("ReturnValue").Value
         Catch ex As Exception
             ProcessError("DatabaseWrapper::RemoveImage", ex)
+            oConnection.Close()
             RemoveCroppedImage = 0
         End Try
     End Function
@@ -334,6 +339,7 @@ Class DatabaseWrapper
             SetConfirmation = cmd.Parameters("ReturnValue").Value
         Catch ex As Exception
             ProcessError("DatabaseWrapper::SetConfirmation", ex)
+            oConnection.Close()
             SetConfirmation = 0
         End Try
     End Function
@@ -366,6 +372,7 @@ Class DatabaseWrapper
             IsMemberIDImageRemoved = cmd.Parameters("ReturnValue").Value
         Catch ex As Exception
             ProcessError("DatabaseWrapper::IsMemberIDImageRemoved", ex)
+            oConnection.Close()
             IsMemberIDImageRemoved = False
         End Try
     End Function
@@ -409,6 +416,7 @@ Class DatabaseWrapper
             RemoveImage = cmd.Parameters("ReturnValue").Value
         Catch ex As Exception
             ProcessError("DatabaseWrapper::RemoveImage", ex)
+            oConnection.Close()
             RemoveImage = 0
         End Try
     End Function

@@ -65,7 +65,7 @@ Public Class RentaLorLibrary
             End If
 
             ' Message boxes are held back while the window is being built, so setup errors are
-            ' only logged.
+            ' only logged; the Finally block turns them back on.
             m_bMessagesShow = False
             frmScanID = New RentaLor
 
@@ -115,10 +115,10 @@ Public Class RentaLorLibrary
 
             frmScanID.SetActiveImage(0)
 
-            m_bMessagesShow = True
         Catch exc As Exception
             ProcessError("RentaLorLibrary::RentaLorLibrary" + sState, exc)
         Finally
+            m_bMessagesShow = True
 
             If Not frmScanID Is Nothing Then
                 frmScanID.Visible = True
@@ -158,10 +158,10 @@ Public Class RentaLorLibrary
 
         End If
 
-        If ImagesTable.Rows.Count < 1 Then
+        If Not IsNothing(ImagesTable) AndAlso ImagesTable.Rows.Count < 1 Then
             ProcessError("RentaLorLibrary::CheckRows", New Exception("Dataset is empty."))
 
-        Else
+        ElseIf Not IsNothing(ImagesTable) Then
             WriteToLog("RentaLorLibrary::CheckRows", "Rows count eq " + ImagesTable.Rows.Count.ToString + ".")
         End If
 
@@ -278,12 +278,13 @@ Public Class RentaLorLibrary
                             ' Undecodable bytes are dumped to a .dat file in the log file's folder
                             ' so they can be inspected. The name carries the row number and the
                             ' time parts joined without separators.
-                            Dim MyFile As New IO.FileStream(IO.Directory.GetParent(My.Settings.ErrorLogFileName).FullName + "\" + "RentaLor" + iStep.ToString + "_" + Now.Year.ToString() + Now.Month.ToString() + Now.Day.ToString() + Now.Hour.ToString() + Now.Minute.ToString() & Now.Second.ToString() & Now.Millisecond.ToString() & ".dat", IO.FileMode.CreateNew)
+                            Dim sDatFile As String = IO.Directory.GetParent(My.Settings.ErrorLogFileName).FullName + "\" + "RentaLor" + iStep.ToString + "_" + Now.Year.ToString() + Now.Month.ToString() + Now.Day.ToString() + Now.Hour.ToString() + Now.Minute.ToString() & Now.Second.ToString() & Now.Millisecond.ToString() & ".dat"
+                            Dim MyFile As New IO.FileStream(sDatFile, IO.FileMode.CreateNew)
                             MyFile.Write(byte_array, 0, byte_array.Length)
 
                             MyFile.Close()
                             MyFile.Dispose()
-                            ProcessError("RentaLorLibrary::CheckRows", New Exception("Byte array was saved to " + IO.Directory.GetParent(My.Settings.ErrorLogFileName).FullName + "\" + "RentaLor" + iStep.ToString + "_" + Now.Year.ToString() & Now.Month.ToString() & Now.Day.ToString() & Now.Hour.ToString() & Now.Minute.ToString() & Now.Second.ToString() & Now.Millisecond.ToString() & ".dat"))
+                            ProcessError("RentaLorLibrary::CheckRows", New Exception("Byte array was saved to " + sDatFile))
                             bReturn = False
                         Finally
 
@@ -301,10 +302,12 @@ Public Class RentaLorLibrary
 
                         sAdditionalDescriptionError = "Image field is not of byte array class."
                         ProcessError("RentaLorLibrary::CheckRows", New Exception(sAdditionalDescriptionError))
-                        sAdditionalDescriptionError = "Write Image field to dat file. File name is:'" + IO.Directory.GetParent(My.Settings.ErrorLogFileName).FullName + "\" + "RentaLor" + iStep.ToString + "_" + Now.Year.ToString() & Now.Month.ToString() & Now.Day.ToString() & Now.Hour.ToString() & Now.Minute.ToString() & Now.Second.ToString() & Now.Millisecond.ToString() & ".dat'"
+                        Dim sDatFile As String = IO.Directory.GetParent(My.Settings.ErrorLogFileName).FullName + "\" + "RentaLor" + iStep.ToString + "_" + Now.Year.ToString() & Now.Month.ToString() & Now.Day.ToString() & Now.Hour.ToString() & Now.Minute.ToString() & Now.Second.ToString() & Now.Millisecond.ToString() & ".dat"
+                        sAdditionalDescriptionError = "Write Image field to dat file. File name is:'" + sDatFile + "'"
                         ProcessError("RentaLorLibrary::CheckRows", New Exception(sAdditionalDescriptionError))
 
-                        My.Computer.FileSystem.WriteAllBytes(IO.Directory.GetParent(My.Settings.ErrorLogFileName).FullName + "\" + "RentaLor" + iStep.ToString + "_" + Now.Year.ToString() & Now.Month.ToString() & Now.Day.ToString() & Now.Hour.ToString() & Now.Minute.ToString() & Now.Second.ToString() & Now.Millisecond.ToString() & ".dat", CType(drLine(FLD_R7_IMAGE), Byte()), True)
+                        ' The field is no byte array, so its text is what is dumped.
+                        My.Computer.FileSystem.WriteAllBytes(sDatFile, Text.Encoding.UTF8.GetBytes(drLine(FLD_R7_IMAGE).ToString), True)
                         bReturn = False
                     End If
 
@@ -380,7 +383,7 @@ Public Class RentaLorLibrary
                     If dsImagesFromLocalDB.Tables(0).Select("RemoteID='" + drR7(FLD_R7_DMSDOCID).ToString + "'").Length = 0 Then
                         'if cropped image not exists in local DB add it at first row
 
-                        If frmScanID.IsMemberIDImageRemoved(CStr(drR7(FLD_R7_DMSDOCID))) Then
+                        If frmScanID.IsMemberIDImageRemoved(drR7(FLD_R7_DMSDOCID).ToString) Then
                             sState = "Cropped Image " + drR7(FLD_R7_DMSDOCID).ToString + " was removed from local database."
                             WriteToLog("RentaLorLibrary::SortImages", sState)
 
@@ -433,10 +436,13 @@ Public Class RentaLorLibrary
                                 bParentIDSelected = InsertCroppedFromLocalDB(drParentLocal, sImagesTableSorted, dsImagesFromLocalDB, colLocalIDAdded)
 
                             End If
-                            With sImagesTableSorted.Rows
-                                .Add(drLocal(FLD_LOCAL_ID), drLocal(FLD_LOCAL_IDENTIFIER_NO), drLocal(FLD_LOCAL_ID_NO), drLocal(FLD_LOCAL_ID_PIC), drLocal(FLD_LOCAL_PARENT_ID), drLocal(FLD_LOCAL_DATESEND), drLocal(FLD_LOCAL_DATECONFIRM), drLocal(FLD_LOCAL_REMOTEID), drLocal(FLD_LOCAL_RESENDCOUNT), drLocal(FLD_LOCAL_DATESCANNED), drLocal(FLD_LOCAL_ISLINKED), drLocal(FLD_LOCAL_REMOVED), drLocal(FLD_LOCAL_MEMBER_NO), drLocal(FLD_LOCAL_EXTERNAL2), "", "0")
-                            End With
-                            colLocalIDAdded.Add(drLocal("MemberNo").ToString, drLocal(FLD_LOCAL_ID).ToString)
+                            ' The local cropped pair may already hold this original.
+                            If Not IsAdded(drLocal(FLD_LOCAL_ID).ToString, colLocalIDAdded) Then
+                                With sImagesTableSorted.Rows
+                                    .Add(drLocal(FLD_LOCAL_ID), drLocal(FLD_LOCAL_IDENTIFIER_NO), drLocal(FLD_LOCAL_ID_NO), drLocal(FLD_LOCAL_ID_PIC), drLocal(FLD_LOCAL_PARENT_ID), drLocal(FLD_LOCAL_DATESEND), drLocal(FLD_LOCAL_DATECONFIRM), drLocal(FLD_LOCAL_REMOTEID), drLocal(FLD_LOCAL_RESENDCOUNT), drLocal(FLD_LOCAL_DATESCANNED), drLocal(FLD_LOCAL_ISLINKED), drLocal(FLD_LOCAL_REMOVED), drLocal(FLD_LOCAL_MEMBER_NO), drLocal(FLD_LOCAL_EXTERNAL2), "", "0")
+                                End With
+                                colLocalIDAdded.Add(drLocal("MemberNo").ToString, drLocal(FLD_LOCAL_ID).ToString)
+                            End If
                         Else
                             sState = "Cropped Image and Parent ID will be selected from local database."
                             WriteToLog("RentaLorLibrary::SortImages", sState)
@@ -464,7 +470,7 @@ Public Class RentaLorLibrary
                     If dsImagesFromLocalDB.Tables(0).Select("RemoteID='" + drR7(FLD_R7_DMSDOCID).ToString + "'").Length = 0 Then
 
 
-                        If Not frmScanID.IsMemberIDImageRemoved(CStr(drR7(FLD_R7_DMSDOCID))) Then
+                        If Not frmScanID.IsMemberIDImageRemoved(drR7(FLD_R7_DMSDOCID).ToString) Then
                             ' Remote rows without a DMSDocID are skipped.
                             If drR7(FLD_R7_DMSDOCID).ToString <> "" Then
 

@@ -92,11 +92,22 @@ Public Class LibraryTests
         ' Local rows: 1 the blue image, 2 the red one, 3 its face. DOC-6 names local ID 1 in its file name.
         Using w As New Window
             w.Form.tbSSNNmbr.Text = "503-00-0001"
-            Dim incoming As DataTable = Images({TellerClient.CardBytes(Color.Green), "DOC-6", "0", "a_b_c_d_" + LocalId(w, "503-00-0001", 0) + ".xml"}, {TellerClient.CardBytes(Color.Yellow), "DOC-7", "0", ""})
+            ' A row without a document ID is left out.
+            Dim incoming As DataTable = Images({TellerClient.CardBytes(Color.Green), "DOC-6", "0", "a_b_c_d_" + LocalId(w, "503-00-0001", 0) + ".xml"}, {TellerClient.CardBytes(Color.Yellow), "DOC-7", "0", ""}, {TellerClient.CardBytes(Color.Red), DBNull.Value, "0", ""})
             Dim list As DataTable = Global.RentaLor.RentaLorLibrary.CreateListOfImages(w.Form, incoming, "503-00-0001", "")
             Dim ids As String() = list.Rows.Cast(Of DataRow)().Select(Function(r) r("ID").ToString() + "/" + r("RemoteID").ToString() + "/" + r("IsCropped").ToString()).ToArray()
             Dim local As Func(Of Integer, String) = Function(i) LocalId(w, "503-00-0001", i)
             Assert.Equal({local(2) + "//1", local(1) + "//0", "/DOC-7/0", local(0) + "//0"}, ids)
+        End Using
+        ' The document's face comes back for an image whose local face is already stored: the pair, once.
+        Using w As New Window("503-00-0002", Images({TellerClient.CardBytes(Color.Red), "DOC-12", "0", ""}))
+            w.Click(w.Form.btSelectFace)
+            w.Click(w.Form.btSave)
+        End Using
+        Using w As New Window("503-00-0002", Images({TellerClient.CardBytes(Color.Red), "DOC-12", "1", ""}))
+            Assert.Equal("1/1", w.Form.tbPageNmbr.Text)
+            Assert.True(w.Form.pnlFace.Visible)
+            Assert.Empty(w.Closer.Messages)
         End Using
     End Sub
 
@@ -123,6 +134,9 @@ Public Class LibraryTests
         Using w As New Window("", Images({TellerClient.CardBytes(Color.Red), "DOC-8", "0", ""}))
             Assert.Null(w.Form)
         End Using
+        Using w As New Window("504-00-0002", Nothing)
+            Assert.Null(w.Form)
+        End Using
         Assert.Contains("RentaLorLibrary::CheckRows: IdentifierNo is empty.", File.ReadAllText(m_Client.LogFile))
         For Each dump As String In Directory.GetFiles(m_Client.Folder, "*.dat")
             File.Delete(dump)
@@ -135,5 +149,10 @@ Public Class LibraryTests
         Assert.True(dumps.Length = 1, File.ReadAllText(m_Client.LogFile))
         Assert.Equal(notAnImage, File.ReadAllBytes(dumps(0)))
         Assert.Contains("Byte array is not image.", File.ReadAllText(m_Client.LogFile))
+        ' Errors after a failed call are shown again.
+        File.Delete(m_Client.IniFile)
+        Using w As New Window
+            Assert.Contains("Error: Could not find VALNEVIKCentral settings.", w.Closer.Messages)
+        End Using
     End Sub
 End Class

@@ -70,8 +70,6 @@ Public Class TellerClient
         For Each source As String In Directory.GetDirectories(ScannerFolder)
             Directory.Delete(source, True)
         Next
-        ' A library call that fails leaves message boxes off for the calls after it.
-        GetType(Global.RentaLor.RentaLorLibrary).GetField("m_bMessagesShow", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, True)
     End Sub
 
     ''' <summary>Image files of the given colours in a source folder of the scanner stand-in: ID cards of 3.5 x 2.2 inches at 96 dpi.</summary>
