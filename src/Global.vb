@@ -44,6 +44,10 @@ Module [Global]
     <DllImport("user32", EntryPoint:="CloseWindow", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
     Public Function CloseWindow(ByVal hWnd As IntPtr) As Boolean
     End Function
+    <DllImport("user32", EntryPoint:="PostMessageA", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
+    Public Function PostMessage(ByVal hWnd As IntPtr, ByVal wMsg As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As Boolean
+    End Function
+    Public Const WM_CLOSE As Integer = &H10
     <DllImport("user32", EntryPoint:="SetParent", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
     Public Function SetParent(ByVal hWndChild As IntPtr, ByVal hWndParent As IntPtr) As Boolean
     End Function
@@ -104,7 +108,8 @@ Module [Global]
                 lpProcName.IndexOf("GDI+") < 0 And _
                 lpProcName.IndexOf(".NET") < 0 And _
                 lpProcName.IndexOf("UIParent") < 0 Then
-                CloseWindow(hwnd)
+                ' CloseWindow only minimizes; WM_CLOSE asks the window to close.
+                PostMessage(hwnd, WM_CLOSE, IntPtr.Zero, IntPtr.Zero)
             End If
         Catch ex As Exception
             RentaLorLibrary.ProcessError("Global::EnumWindowsProcClose", ex)

@@ -4,7 +4,8 @@ Friend Class ImageCrop
     Private Declare Unicode Function LoadCursorFromFile Lib "user32.dll" Alias "LoadCursorFromFileW" (ByVal filename As String) As IntPtr
 
     ''' <summary>
-    ''' X, Y, Width and Height are kept in unzoomed units, divided by m_dScale on mouse-up.
+    ''' X, Y, Width and Height are kept in unzoomed units, divided by m_dScale when the zone is
+    ''' created and on mouse-up.
     ''' ResizeZones rebuilds pnl from them at the current scale.
     ''' </summary>
     Public Class CPanelZone
@@ -80,7 +81,9 @@ Friend Class ImageCrop
     Private Function WithResolution(ByVal img As Image) As Image
         If img.HorizontalResolution > 0 AndAlso img.VerticalResolution > 0 Then Return img
         Dim bmp As New Bitmap(img)
-        bmp.SetResolution(PictureBox1.CreateGraphics.DpiX, PictureBox1.CreateGraphics.DpiY)
+        Using g As Graphics = PictureBox1.CreateGraphics
+            bmp.SetResolution(g.DpiX, g.DpiY)
+        End Using
         Return bmp
     End Function
 
@@ -95,6 +98,7 @@ Friend Class ImageCrop
                 ' not apply to the new one.
                 If Not IsNothing(m_Zone) Then
                     PictureBox1.Controls.Remove(m_Zone.pnl)
+                    m_Zone.pnl.Dispose()
                     m_Zone.pnl = Nothing
                     m_Zone = Nothing
                 End If
@@ -113,12 +117,17 @@ Friend Class ImageCrop
                         ' This shows the image at its physical size: pixels times screen DPI
                         ' divided by image DPI. A 1200 px wide scan at 300 dpi on a 96 dpi screen
                         ' becomes 384 px, and m_dScale becomes 0.32.
-                        PictureBox1.Width = PictureBox1.Image.Width * PictureBox1.CreateGraphics.DpiX / PictureBox1.Image.HorizontalResolution
-                        PictureBox1.Height = PictureBox1.Image.Height * PictureBox1.CreateGraphics.DpiY / PictureBox1.Image.VerticalResolution
+                        Using g As Graphics = PictureBox1.CreateGraphics
+                            PictureBox1.Width = PictureBox1.Image.Width * g.DpiX / PictureBox1.Image.HorizontalResolution
+                            PictureBox1.Height = PictureBox1.Image.Height * g.DpiY / PictureBox1.Image.VerticalResolution
 
-                        m_dScale = PictureBox1.CreateGraphics.DpiX / PictureBox1.Image.HorizontalResolution
+                            m_dScale = g.DpiX / PictureBox1.Image.HorizontalResolution
+                        End Using
                     Else
-                        PictureBox1.SizeMode = PictureBoxSizeMode.AutoSize
+                        ' The image's own pixel size at scale 1; zooming resizes the box.
+                        PictureBox1.SizeMode = PictureBoxSizeMode.Zoom
+                        PictureBox1.Size = PictureBox1.Image.Size
+                        m_dScale = 1
                     End If
 
                     PictureBox1.Left = 0
@@ -181,6 +190,7 @@ Friend Class ImageCrop
                 ' source pixel rectangle. At scale 0.5, a panel at (50, 20) sized 200x100 crops
                 ' source (100, 40) sized 400x200.
                 g.DrawImage(img, 0, 0, System.Drawing.Rectangle.Round(New Rectangle(m_Zone.pnl.Left / m_dScale, m_Zone.pnl.Top / m_dScale, m_Zone.pnl.Width / m_dScale, m_Zone.pnl.Height / m_dScale)), GraphicsUnit.Pixel)
+                g.Dispose()
 
                 ms.Dispose()
 
@@ -440,6 +450,7 @@ Friend Class ImageCrop
             pen.DashCap = Drawing2D.DashCap.Flat
             pen.DashStyle = Drawing2D.DashStyle.Dash
             e.Graphics.DrawLines(pen, curvePoints)
+            pen.Dispose()
         Catch ex As System.Exception
             ProcessError("ImageCrop::xPanel_Paint", ex)
         End Try
@@ -549,7 +560,10 @@ Friend Class ImageCrop
                 Dim gp As New Drawing2D.GraphicsPath
                 gp.AddRectangle(New Rectangle(0, 0, pn.Width, pn.Height))
                 gp.AddRectangle(New Rectangle(2, 2, pn.Width - 4, pn.Height - 4))
+                Dim rgnOld As Region = pn.Region
                 pn.Region = New Region(gp)
+                gp.Dispose()
+                If Not rgnOld Is Nothing Then rgnOld.Dispose()
 
                 PictureBox1.Refresh()
             End If
@@ -653,10 +667,10 @@ Friend Class ImageCrop
             Pan.BringToFront()
 
             Zone = New CPanelZone
-            Zone.X = x
-            Zone.Y = y
-            Zone.Width = w
-            Zone.Height = h
+            Zone.X = Math.Round(x / m_dScale)
+            Zone.Y = Math.Round(y / m_dScale)
+            Zone.Width = Math.Round(w / m_dScale)
+            Zone.Height = Math.Round(h / m_dScale)
             Zone.pnl = Pan
             m_Zone = Zone
         Catch ex As System.Exception

@@ -599,6 +599,7 @@ Friend Class RentaLor
                 If fs.ShowDialog() = Windows.Forms.DialogResult.Cancel Then
                     bRes = True
                 End If
+                fs.Dispose()
             End If
         End If
         Return bRes
@@ -1186,9 +1187,10 @@ Friend Class RentaLor
                 retval = TWopen(myISCSHandle)
             End If
 
-            RentaLorLibrary.WriteToLog("RentaLor::Scan", "Set Scanner Properties")
-
-            retval = SetScannerProperties(myISCSHandle, IsColor, Resolution)
+            If retval = 0 Then
+                RentaLorLibrary.WriteToLog("RentaLor::Scan", "Set Scanner Properties")
+                retval = SetScannerProperties(myISCSHandle, IsColor, Resolution)
+            End If
 
             If retval = 0 Then
                 scanRect.left = ScanRegion.Left
@@ -1260,12 +1262,13 @@ Friend Class RentaLor
 
     Public Sub ScanSTX(ByVal IsColor As Boolean)
         Dim imageBytes() As Byte = Nothing
+        Dim STXScanner As STXWrapper.STXScanner = Nothing
         Try
             g_frmCurrentScan = Me.Handle.ToInt32()
             btScanGrayscale.Enabled = False
             btScanColor.Enabled = False
             Me.Cursor = Cursors.WaitCursor
-            Dim STXScanner As New STXWrapper.STXScanner
+            STXScanner = New STXWrapper.STXScanner
 
             If STXScanner.SetExcella(m_sScannerName, IsColor, m_iSTXScanTimeout) Then
                 imageBytes = STXScanner.GetDocument()
@@ -1274,10 +1277,10 @@ Friend Class RentaLor
                     SetSaveButtonEnabled()
                 End If
             End If
-            STXScanner.ClosePort()
         Catch Exc As System.Exception
             RentaLorLibrary.ProcessError("RentaLor::ScanSTX", Exc)
         Finally
+            If Not STXScanner Is Nothing Then STXScanner.ClosePort()
             Me.Cursor = Cursors.Arrow
             btScanGrayscale.Enabled = True
             btScanColor.Enabled = True
@@ -1504,10 +1507,13 @@ Friend Class RentaLor
             Dim img As Image
             img = System.Drawing.Image.FromStream(ms)
             img.RotateFlip(type)
-            ms = New System.IO.MemoryStream()
-            img.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
-            SetZonerImage(ms.GetBuffer)
-            m_ciCurrentImage.OriginalImage = ms.GetBuffer()
+            Dim msRotated As New System.IO.MemoryStream()
+            img.Save(msRotated, System.Drawing.Imaging.ImageFormat.Jpeg)
+            img.Dispose()
+            ms.Dispose()
+            SetZonerImage(msRotated.ToArray)
+            m_ciCurrentImage.OriginalImage = msRotated.ToArray()
+            msRotated.Dispose()
             m_ciCurrentImage.Saved = False
             m_ciCurrentImage.ImageChanged = True
             UpdateNavigation()

@@ -153,6 +153,18 @@ Public Class ImageTests
             w.Click(w.Form.btRedo)
             Assert.False(w.Form.pnlFace.Visible)
             Assert.True(w.Form.btSelectFace.Enabled)
+            ' Zoomed to 100%, the zone stays on the same part of the image.
+            w.Form.pnlCropingImage.Controls.OfType(Of Global.RentaLor.ImageCrop)().First().cbZoom.SelectedIndex = 1
+            w.Click(w.Form.btSelectFace)
+            Assert.InRange(w.Form.pbCroppedImage.Image.Width - face.Width, -2, 2)
+        End Using
+        ' Without the screen-resolution mode, zooming resizes the picture, and a new image starts at 100%.
+        Using crop As New Global.RentaLor.ImageCrop(TellerClient.CardBytes(Color.Blue))
+            crop.cbZoom.SelectedIndex = 0
+            Assert.Equal(672, crop.PictureBox1.Width)
+            crop.SourceImage = TellerClient.CardBytes(Color.Red)
+            crop.CreateZone(New Rectangle(10, 10, 50, 60), False)
+            Assert.Equal(New Size(50, 60), New Bitmap(New MemoryStream(crop.CropedImageBytes)).Size)
         End Using
     End Sub
 

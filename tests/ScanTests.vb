@@ -52,12 +52,12 @@ Public Class ScanTests
             Assert.Equal({Global.RentaLor.ScanErrorHandler(-4)}, w.Closer.Messages)
             Assert.Equal("0/0", w.Form.tbPageNmbr.Text)
         End Using
-        ' A scanner name the library does not have: the source never opens.
+        ' A scanner name the library does not have: that is what is shown, and the source is not opened.
         m_Client.Reset("Scanners/ScanID", "Other Scanner")
         m_Client.AddPages("ID Scanner", Color.Blue)
         Using w As Window = Window.Open("201-00-0003")
             w.Click(w.Form.btScanColor)
-            Assert.Equal({Global.RentaLor.ScanErrorHandler(-3)}, w.Closer.Messages)
+            Assert.Equal({Global.RentaLor.ScanErrorHandler(-2)}, w.Closer.Messages)
             Assert.Equal("0/0", w.Form.tbPageNmbr.Text)
         End Using
     End Sub
