@@ -114,7 +114,7 @@ Friend Class RentaLor
             My.Settings.CropingProperties = New Rectangle(My.Settings.CropingProperties.X, My.Settings.CropingProperties.Y, My.Settings.CropingProperties.Width, My.Settings.CropingProperties.Width * 110 / 85)
 
 
-            Me.tsVersion.Text = "Version: 1.2010.0216.0446"
+            Me.tsVersion.Text = VERSION
 
             LoadTellerSettings()
             If My.Settings.Left = 0 And My.Settings.Top = 0 Then
@@ -224,7 +224,7 @@ Friend Class RentaLor
                     RentaLorLibrary.ProcessError("RentaLor::LoadTellerSettings::Read Values", exc)
                 End Try
 
-                RentaLorLibrary.WriteToLog("RentaLor::LoadTellerSettings", "Starting Version: 1.2010.0216.0446")
+                RentaLorLibrary.WriteToLog("RentaLor::LoadTellerSettings", "Starting " + VERSION)
                 m_bIsSSNHashed = INI.GetBoolean("ScanID", "SSNHashed", False)
                 RentaLorLibrary.WriteToLog("RentaLor::LoadTellerSettings", IIf(m_bIsSSNHashed, "SSN will be hashed.", "SSN will not be hashed.").ToString())
 
@@ -287,8 +287,8 @@ Friend Class RentaLor
             RentaLorLibrary.ProcessError("RentaLor_FormClosed", exc)
         Finally
             ' Just in case after closing form there left some context
-            FindWindow.CloseContext("RentaLor")
-            FindWindow.CloseContext("RentaLor::SET_FOCUS")
+            FindWindow.CloseContext(FindWindow.DATA_SLOT_NAME)
+            FindWindow.CloseContext(FindWindow.DATA_SLOT_SETFOCUS)
         End Try
     End Sub
 
@@ -1572,8 +1572,8 @@ Friend Class RentaLor
 
     End Sub
     Private Sub tmrTimer_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tmrTimer.Tick
-        If CheckContext("RentaLor::SET_FOCUS", False) Then
-            FindWindow.CloseContext("RentaLor::SET_FOCUS")
+        If CheckContext(FindWindow.DATA_SLOT_SETFOCUS, False) Then
+            FindWindow.CloseContext(FindWindow.DATA_SLOT_SETFOCUS)
             Me.WindowState = FormWindowState.Normal
             Me.TopMost = True
             Me.TopMost = False
