@@ -73,9 +73,7 @@ Friend Class RentaLor
         Get
             If m_bIsSSNHashed Then
                 Dim sha256 As New SHA256Managed()
-                Dim HashString As String
-                HashString = Convert.ToBase64String(sha256.ComputeHash(System.Text.Encoding.ASCII.GetBytes(tbSSNNmbr.Text)))
-                Return HashString
+                Return Convert.ToBase64String(sha256.ComputeHash(System.Text.Encoding.ASCII.GetBytes(tbSSNNmbr.Text)))
             Else
                 Return tbSSNNmbr.Text ' SSN is not hashed
             End If
@@ -247,8 +245,7 @@ Friend Class RentaLor
     Public Function GetDecryptedPassword(ByVal sPassword As String) As String
         Try
             Dim cr As Crypt = New Crypt(Crypt.Providers.DES)
-            Dim temp As String = cr.Decrypt(sPassword, "<DES-KEY>")
-            Return temp
+            Return cr.Decrypt(sPassword, "<DES-KEY>")
         Catch exc As Exception
             RentaLorLibrary.ProcessError("RentaLor::GetDecryptedPassword", exc)
             Return ""
@@ -442,35 +439,28 @@ Friend Class RentaLor
     End Sub
 
     Private Sub btSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btSave.Click
-
-        Dim bValid As Boolean = True
-
-
         Dim ci As CIDImage
         Dim ciCurrent As CIDImage
         Try
             If CheckFields() Then
 
-                If bValid Then
-
-                    ciCurrent = m_ciCurrentImage
-                    For Each ci In m_cImages
-                        If (Not IsNothing(ci) AndAlso Not ci.Saved) Or (ci Is m_ciCroppedFromImage And Not m_bCroppedSaved) Then
-                            m_ciCurrentImage = ci
-                            SaveCurrentImage()
-                        End If
-                    Next ci
-                    m_ciCurrentImage = ciCurrent
-
-                    btSave.Enabled = False
-                    UpdateNavigation()
-                    If tbMemberNo.Enabled Then
-                        tbMemberNo.Enabled = False
+                ciCurrent = m_ciCurrentImage
+                For Each ci In m_cImages
+                    If (Not IsNothing(ci) AndAlso Not ci.Saved) Or (ci Is m_ciCroppedFromImage And Not m_bCroppedSaved) Then
+                        m_ciCurrentImage = ci
+                        SaveCurrentImage()
                     End If
+                Next ci
+                m_ciCurrentImage = ciCurrent
 
-                    If tbSSNNmbr.Enabled Then
-                        tbSSNNmbr.Enabled = False
-                    End If
+                btSave.Enabled = False
+                UpdateNavigation()
+                If tbMemberNo.Enabled Then
+                    tbMemberNo.Enabled = False
+                End If
+
+                If tbSSNNmbr.Enabled Then
+                    tbSSNNmbr.Enabled = False
                 End If
             End If
         Catch exc As System.Exception
@@ -533,14 +523,13 @@ Friend Class RentaLor
                                 End If
                                 fm.Dispose()
                             Else
-                                Dim frm As System.Windows.Forms.DialogResult
+                                Dim dlgResult As System.Windows.Forms.DialogResult
                                 Dim fm As New ExitCancel(ExitCancel.MSG.msgEXIT)
-                                frm = Windows.Forms.DialogResult.None
-                                frm = fm.ShowDialog()
+                                dlgResult = fm.ShowDialog()
 
-                                If frm = Windows.Forms.DialogResult.OK Then
+                                If dlgResult = Windows.Forms.DialogResult.OK Then
                                     e.Cancel = CheckChanges()
-                                ElseIf frm = Windows.Forms.DialogResult.Cancel Then
+                                ElseIf dlgResult = Windows.Forms.DialogResult.Cancel Then
                                     e.Cancel = True
                                 End If
                                 fm.Dispose()
@@ -1046,19 +1035,16 @@ Friend Class RentaLor
     End Function
 
     Private Sub btScanColor_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btScanColor.Click
-        Dim res As Boolean = False
         Try
-            If Not res Then
-                My.Settings.IsScanColor = True
-                My.Settings.DefaultScanButton = 1
-                If m_bIsSTXScaner Then
-                    ScanSTX(True)
+            My.Settings.IsScanColor = True
+            My.Settings.DefaultScanButton = 1
+            If m_bIsSTXScaner Then
+                ScanSTX(True)
+            Else
+                If m_bIsCenterFeedScanner Then
+                    Scan(True, g_colorResolution, New Rectangle(2400, 0, 3700, 2300))
                 Else
-                    If m_bIsCenterFeedScanner Then
-                        Scan(True, g_colorResolution, New Rectangle(2400, 0, 3700, 2300))
-                    Else
-                        Scan(True, g_colorResolution, New Rectangle(0, 0, 3500, 2200))
-                    End If
+                    Scan(True, g_colorResolution, New Rectangle(0, 0, 3500, 2200))
                 End If
             End If
         Catch exc As System.Exception
@@ -1412,7 +1398,7 @@ Friend Class RentaLor
     End Sub
 
     Private Sub btRemove_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btRemove.Click
-        Dim blnRes As DialogResult
+        Dim dlgResult As DialogResult
         Try
             ' Removing image from screen and database
 
@@ -1423,13 +1409,13 @@ Friend Class RentaLor
                 eType = ExitCancel.MSG.msgDeleteCropped
             End If
 
-            Dim ms As New ExitCancel(eType)
-            blnRes = ms.ShowDialog()
-            If blnRes = Windows.Forms.DialogResult.OK Then
+            Dim fm As New ExitCancel(eType)
+            dlgResult = fm.ShowDialog()
+            If dlgResult = Windows.Forms.DialogResult.OK Then
                 RemoveCurrentImage()
                 UpdateNavigation()
             End If
-            ms.Dispose()
+            fm.Dispose()
         Catch exc As System.Exception
             RentaLorLibrary.ProcessError("RentaLor::btRemove_Click", exc)
         End Try
