@@ -48,7 +48,7 @@ Friend Class CustomScan
 
         Try
 
-            rectZone = znr.ZoneRectangle
+            rectZone = zoner.ZoneRectangle
             ' Set before Close so ShowDialog returns OK.
             Me.DialogResult = System.Windows.Forms.DialogResult.OK
             Me.Close()
@@ -66,7 +66,7 @@ Friend Class CustomScan
 
             ' Cancel also reads the marked zone, so ZoneRectangle holds the user's last marking
             ' whichever button closed the dialog.
-            rectZone = znr.ZoneRectangle
+            rectZone = zoner.ZoneRectangle
             Me.DialogResult = System.Windows.Forms.DialogResult.Cancel
             Me.Close()
         Catch ex As Exception
@@ -78,19 +78,19 @@ Friend Class CustomScan
 
     End Sub
 
-    Public znr As ImageCrop
+    Public zoner As ImageCrop
     Private Sub CustomScan_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Try
             ' Re-applies the mode given through IsColor before the form appears.
             rbColor.Checked = bColor
             rbGrayScale.Checked = Not bColor
 
-            znr = New ImageCrop(My.Resources.Resources.background)
-            znr.Dock = DockStyle.Fill
-            pnlContainer.Controls.Add(znr)
+            zoner = New ImageCrop(My.Resources.Resources.background)
+            zoner.Dock = DockStyle.Fill
+            pnlContainer.Controls.Add(zoner)
             ' The zone is drawn from rectZone only here, so ZoneRectangle must be set before the
             ' dialog is shown; later sets do not move it on screen.
-            znr.CreateZone(rectZone, False)
+            zoner.CreateZone(rectZone, False)
         Catch ex As Exception
 
             ProcessError("CustomScan::CustomScan_Load", ex)

@@ -7,7 +7,7 @@ Imports System.Text.RegularExpressions
 Friend Class RentaLor
     Inherits System.Windows.Forms.Form
 
-    Private m_znr As ImageCrop
+    Private m_Zoner As ImageCrop
     ' Class to keep track of images and currently selected image
     Public Class CIDImage
         Implements IDisposable
@@ -304,9 +304,9 @@ Friend Class RentaLor
 
                 cbLinkID.Enabled = Not m_ciCurrentImage.Blocked
 
-                ' When m_znr is nothing, no image is highlighted
-                If Not IsNothing(m_znr) Then
-                    m_znr.Visible = True
+                ' When m_Zoner is nothing, no image is highlighted
+                If Not IsNothing(m_Zoner) Then
+                    m_Zoner.Visible = True
                 End If
 
                 btRemove.Enabled = Not m_ciCurrentImage.Blocked
@@ -333,8 +333,8 @@ Friend Class RentaLor
                 If Not IsNothing(m_abytCroppedImage) Then
                     pnlFace.Visible = True
                     btSelectFace.Enabled = False
-                    If Not IsNothing(m_znr) Then
-                        m_znr.RemoveZone()
+                    If Not IsNothing(m_Zoner) Then
+                        m_Zoner.RemoveZone()
                     End If
 
                     btRedo.Enabled = Not m_bCroppedBlocked
@@ -342,8 +342,8 @@ Friend Class RentaLor
                 Else
                     pnlFace.Visible = False
                     btSelectFace.Enabled = Not m_ciCurrentImage.Blocked
-                    If Not IsNothing(m_znr) Then
-                        m_znr.CreateZone(My.Settings.CropingProperties, True)
+                    If Not IsNothing(m_Zoner) Then
+                        m_Zoner.CreateZone(My.Settings.CropingProperties, True)
                     End If
 
                 End If
@@ -360,8 +360,8 @@ Friend Class RentaLor
                 pnlFace.Visible = False
                 btSelectFace.Enabled = False
                 btSave.Enabled = False
-                If Not IsNothing(m_znr) Then
-                    m_znr.Visible = False
+                If Not IsNothing(m_Zoner) Then
+                    m_Zoner.Visible = False
                 End If
                 cbLinkID.Enabled = False
             End If
@@ -829,54 +829,54 @@ Friend Class RentaLor
                 ds.Tables.Add(ImageIDs)
             End If
             Dim iCropParentID As Integer
-            Dim CroppedID As DataRow
+            Dim drImage As DataRow
             Dim bLinked As Boolean
             Dim bBlocked As Boolean
-            Dim CroppedImgID As CIDImage
+            Dim ci As CIDImage
             Dim sRemoteID As String
             Dim iLocalDBID As Integer
             If Not IsNothing(ds) AndAlso ds.Tables.Count > 0 AndAlso ds.Tables(0).Rows.Count > 0 Then
                 iCropParentID = 0
                 bRes = True
-                For Each CroppedID In ds.Tables(0).Rows
+                For Each drImage In ds.Tables(0).Rows
 
 
-                    If Not CroppedID("MemberNo").Equals(DBNull.Value) Then
-                        If CStr(CroppedID("MemberNo")) <> "" Then
-                            tbMemberNo.Text = CStr(CroppedID("MemberNo"))
+                    If Not drImage("MemberNo").Equals(DBNull.Value) Then
+                        If CStr(drImage("MemberNo")) <> "" Then
+                            tbMemberNo.Text = CStr(drImage("MemberNo"))
                             CheckMemberNo()
                         End If
                     End If
 
-                    If Not IsDBNull(CroppedID("ID_pic")) AndAlso CheckImage(CroppedID("ID_pic")) Then
+                    If Not IsDBNull(drImage("ID_pic")) AndAlso CheckImage(drImage("ID_pic")) Then
 
                         sRemoteID = ""
                         bLinked = False
                         bBlocked = False
 
-                        If Not IsDBNull(CroppedID("RemoteID")) Then
-                            sRemoteID = CroppedID("RemoteID").ToString()
+                        If Not IsDBNull(drImage("RemoteID")) Then
+                            sRemoteID = drImage("RemoteID").ToString()
                         End If
 
-                        If Not IsDBNull(CroppedID("IsLinked")) Then
-                            bLinked = ((CInt(CroppedID("IsLinked")) Mod 2) <> 0) ' Is Image linked
+                        If Not IsDBNull(drImage("IsLinked")) Then
+                            bLinked = ((CInt(drImage("IsLinked")) Mod 2) <> 0) ' Is Image linked
 
 
                         End If
 
-                        If Not IsDBNull(CroppedID("DateSend")) And IsDBNull(CroppedID("DateConfirm")) Then
+                        If Not IsDBNull(drImage("DateSend")) And IsDBNull(drImage("DateConfirm")) Then
                             bBlocked = True
                         End If
 
-                        If Not IsDBNull(CroppedID("Parent_id")) AndAlso IsNumeric(CroppedID("Parent_id")) AndAlso CInt(CroppedID("Parent_id")) > 0 Then
+                        If Not IsDBNull(drImage("Parent_id")) AndAlso IsNumeric(drImage("Parent_id")) AndAlso CInt(drImage("Parent_id")) > 0 Then
                             ' Cropped Image
-                            AddCroppedImage(CroppedID("ID_pic"), sRemoteID, "")
+                            AddCroppedImage(drImage("ID_pic"), sRemoteID, "")
                             m_ciCroppedFromImage = Nothing
                             m_bCroppedBlocked = bBlocked
-                            iCropParentID = CInt(CroppedID("Parent_id"))
+                            iCropParentID = CInt(drImage("Parent_id"))
                             m_bCroppedSaved = True
-                        ElseIf Not IsDBNull(CroppedID("IsCropped")) AndAlso CroppedID("IsCropped").ToString() = "1" AndAlso iCropParentID = 0 Then
-                            AddCroppedImage(CroppedID("ID_pic"), sRemoteID, "")
+                        ElseIf Not IsDBNull(drImage("IsCropped")) AndAlso drImage("IsCropped").ToString() = "1" AndAlso iCropParentID = 0 Then
+                            AddCroppedImage(drImage("ID_pic"), sRemoteID, "")
                             m_ciCroppedFromImage = Nothing
                             m_bCroppedBlocked = bBlocked
                             iCropParentID = -1
@@ -885,29 +885,29 @@ Friend Class RentaLor
                         Else
 
 
-                            If IsNumeric(CroppedID("ID")) Then
-                                iLocalDBID = CInt(CroppedID("ID"))
+                            If IsNumeric(drImage("ID")) Then
+                                iLocalDBID = CInt(drImage("ID"))
                             Else
                                 iLocalDBID = 0
                             End If
 
                             If i = 2 And iCropParentID = -1 Then
-                                AddImage(CroppedID("ID_pic"), bLinked, False, sRemoteID, "", iLocalDBID, bBlocked, "", True)
+                                AddImage(drImage("ID_pic"), bLinked, False, sRemoteID, "", iLocalDBID, bBlocked, "", True)
                             Else
-                                AddImage(CroppedID("ID_pic"), bLinked, False, sRemoteID, "", iLocalDBID, bBlocked, "")
+                                AddImage(drImage("ID_pic"), bLinked, False, sRemoteID, "", iLocalDBID, bBlocked, "")
                             End If
 
 
-                            If Not IsDBNull(CroppedID("IsLinked")) Then
-                                If (CInt(CroppedID("IsLinked")) > 1 Or Not IsDBNull(CroppedID("DateSend"))) Then
+                            If Not IsDBNull(drImage("IsLinked")) Then
+                                If (CInt(drImage("IsLinked")) > 1 Or Not IsDBNull(drImage("DateSend"))) Then
                                     m_ciCurrentImage.ImageChanged = False
                                 Else
                                     m_ciCurrentImage.ImageChanged = True
                                 End If
                             End If
 
-                            If Not IsDBNull(CroppedID("DateScanned")) Then
-                                m_ciCurrentImage.DateScaned = CDate(CroppedID("DateScanned"))
+                            If Not IsDBNull(drImage("DateScanned")) Then
+                                m_ciCurrentImage.DateScaned = CDate(drImage("DateScanned"))
                             Else
                                 m_ciCurrentImage.DateScaned = Nothing ' DateTime.MinValue
                             End If
@@ -923,9 +923,9 @@ Friend Class RentaLor
                     If iCropParentID > 0 Then
                         RentaLorLibrary.WriteToLog("RentaLor::LoadImagesFromDatabase", "m_ciCroppedFromImage is nothing")
                     End If
-                    For Each CroppedImgID In m_cImages
-                        If Not IsNothing(CroppedImgID) AndAlso CroppedImgID.LocalDatabaseID = iCropParentID Then
-                            m_ciCroppedFromImage = CroppedImgID
+                    For Each ci In m_cImages
+                        If Not IsNothing(ci) AndAlso ci.LocalDatabaseID = iCropParentID Then
+                            m_ciCroppedFromImage = ci
                             Exit For
                         End If
                     Next
@@ -1276,13 +1276,13 @@ Friend Class RentaLor
 
     Private Sub SetZonerImage(ByVal ImageBytes() As Byte)
         Try
-            If IsNothing(m_znr) Then
-                m_znr = New ImageCrop
-                m_znr.ShowInCorrectResolution = True
-                m_znr.Dock = DockStyle.Fill
-                Me.pnlCropingImage.Controls.Add(m_znr)
+            If IsNothing(m_Zoner) Then
+                m_Zoner = New ImageCrop
+                m_Zoner.ShowInCorrectResolution = True
+                m_Zoner.Dock = DockStyle.Fill
+                Me.pnlCropingImage.Controls.Add(m_Zoner)
             End If
-            m_znr.SourceImage = ImageBytes
+            m_Zoner.SourceImage = ImageBytes
         Catch exc As System.Exception
             RentaLorLibrary.ProcessError("RentaLor::SetZonerImage", exc)
         End Try
@@ -1327,7 +1327,7 @@ Friend Class RentaLor
 
     Private Sub SaveCurrentImage()
         Try
-            Dim sCropID As Integer = 0
+            Dim iSavedID As Integer = 0
 
 
             Dim bytCroppedImage() As Byte = Nothing
@@ -1355,9 +1355,9 @@ Friend Class RentaLor
             If m_ciCurrentImage.LocalDatabaseID <= 0 Then
                 ' Saving new Image to database
                 If m_ciCurrentImage.DMSDocID = "" Then
-                    sCropID = m_DatabaseWrapper.SaveNewImage(Me.HashedSSN, m_ciCurrentImage.OriginalImage, bytCroppedImage, iLinked, tbMemberNo.Text)
+                    iSavedID = m_DatabaseWrapper.SaveNewImage(Me.HashedSSN, m_ciCurrentImage.OriginalImage, bytCroppedImage, iLinked, tbMemberNo.Text)
                 Else
-                    sCropID = m_DatabaseWrapper.UpdateImageByDMSDocID(m_ciCurrentImage.DMSDocID, sDMSDocID, Me.HashedSSN, m_ciCurrentImage.OriginalImage, bytCroppedImage, iLinked, Not (m_ciCurrentImage.Saved Or (m_ciCurrentImage.Linked = m_ciCurrentImage.OriginalLinked And Not m_ciCurrentImage.ImageChanged)), tbMemberNo.Text)
+                    iSavedID = m_DatabaseWrapper.UpdateImageByDMSDocID(m_ciCurrentImage.DMSDocID, sDMSDocID, Me.HashedSSN, m_ciCurrentImage.OriginalImage, bytCroppedImage, iLinked, Not (m_ciCurrentImage.Saved Or (m_ciCurrentImage.Linked = m_ciCurrentImage.OriginalLinked And Not m_ciCurrentImage.ImageChanged)), tbMemberNo.Text)
                 End If
             Else
                 ' Saving existing Image to database
@@ -1371,14 +1371,14 @@ Friend Class RentaLor
                     End If
 
                 Else
-                    sCropID = m_DatabaseWrapper.UpdateImageByID(m_ciCurrentImage.LocalDatabaseID, Me.HashedSSN, m_ciCurrentImage.OriginalImage, bytCroppedImage, iLinked, Not (m_ciCurrentImage.Saved Or (m_ciCurrentImage.Linked = m_ciCurrentImage.OriginalLinked And Not m_ciCurrentImage.ImageChanged)), tbMemberNo.Text)
-                    If sCropID > 0 Then
-                        sCropID = m_ciCurrentImage.LocalDatabaseID
+                    iSavedID = m_DatabaseWrapper.UpdateImageByID(m_ciCurrentImage.LocalDatabaseID, Me.HashedSSN, m_ciCurrentImage.OriginalImage, bytCroppedImage, iLinked, Not (m_ciCurrentImage.Saved Or (m_ciCurrentImage.Linked = m_ciCurrentImage.OriginalLinked And Not m_ciCurrentImage.ImageChanged)), tbMemberNo.Text)
+                    If iSavedID > 0 Then
+                        iSavedID = m_ciCurrentImage.LocalDatabaseID
                     End If
                 End If
             End If
-            If sCropID > 0 Then
-                m_ciCurrentImage.LocalDatabaseID = sCropID
+            If iSavedID > 0 Then
+                m_ciCurrentImage.LocalDatabaseID = iSavedID
                 m_ciCurrentImage.Saved = True
                 If m_ciCurrentImage Is m_ciCroppedFromImage Then
                     m_bCroppedSaved = True
@@ -1528,8 +1528,8 @@ Friend Class RentaLor
 
     Private Sub btSelectFace_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btSelectFace.Click
         Try
-            AddCroppedImage(m_znr.CropedImageBytes, "", "")
-            My.Settings.CropingProperties = m_znr.ZoneRectangle
+            AddCroppedImage(m_Zoner.CropedImageBytes, "", "")
+            My.Settings.CropingProperties = m_Zoner.ZoneRectangle
             m_bCroppedSaved = False
             cbLinkID.Checked = True
             btSave.Enabled = True
