@@ -159,9 +159,7 @@ Friend Class ImageCrop
     Public ReadOnly Property ZoneRectangle() As Rectangle
         Get
             Try
-                Dim r As New Rectangle(m_Zone.pnl.Left, m_Zone.pnl.Top, m_Zone.pnl.Width, m_Zone.pnl.Height)
-
-                Return Rectangle.Round(r)
+                Return New Rectangle(m_Zone.pnl.Left, m_Zone.pnl.Top, m_Zone.pnl.Width, m_Zone.pnl.Height)
             Catch ex As System.Exception
                 ProcessError("ImageCrop::ZoneRectangle", ex)
             End Try
@@ -189,26 +187,25 @@ Friend Class ImageCrop
                 ' Panel geometry is in zoomed display pixels, and dividing by m_dScale gives the
                 ' source pixel rectangle. At scale 0.5, a panel at (50, 20) sized 200x100 crops
                 ' source (100, 40) sized 400x200.
-                g.DrawImage(img, 0, 0, System.Drawing.Rectangle.Round(New Rectangle(m_Zone.pnl.Left / m_dScale, m_Zone.pnl.Top / m_dScale, m_Zone.pnl.Width / m_dScale, m_Zone.pnl.Height / m_dScale)), GraphicsUnit.Pixel)
+                g.DrawImage(img, 0, 0, New Rectangle(m_Zone.pnl.Left / m_dScale, m_Zone.pnl.Top / m_dScale, m_Zone.pnl.Width / m_dScale, m_Zone.pnl.Height / m_dScale), GraphicsUnit.Pixel)
                 g.Dispose()
 
                 ms.Dispose()
 
-                Dim m1 As MemoryStream = New MemoryStream
-                m1 = New MemoryStream
+                Dim msCropped As MemoryStream = New MemoryStream
                 ' The output keeps the encoding of the loaded bytes, so an image passed in through
                 ' the Image constructor comes back as BMP. img is disposed only after this call
                 ' because RawFormat is read from it.
-                bmp.Save(m1, img.RawFormat)
+                bmp.Save(msCropped, img.RawFormat)
                 img.Dispose()
                 ' Save leaves the stream at its end, so it is rewound before reading. The array is
                 ' sized to Length, so it holds only the written bytes.
-                m1.Seek(0, SeekOrigin.Begin)
+                msCropped.Seek(0, SeekOrigin.Begin)
 
-                Dim b() As Byte = New Byte(CInt(m1.Length) - 1) {}
-                m1.Read(b, 0, CInt(m1.Length))
+                Dim b() As Byte = New Byte(CInt(msCropped.Length) - 1) {}
+                msCropped.Read(b, 0, CInt(msCropped.Length))
 
-                m1.Dispose()
+                msCropped.Dispose()
                 bmp.Dispose()
 
                 Return b
@@ -419,10 +416,6 @@ Friend Class ImageCrop
                     If m_Zone.pnl Is pn Then
                         m_Zone.pnl.BackColor = Color.FromArgb(100, m_Zone.pnl.BackColor.R, m_Zone.pnl.BackColor.G, m_Zone.pnl.BackColor.B)
 
-                        Dim gp As New Drawing2D.GraphicsPath
-
-                        gp.AddRectangle(New Rectangle(0, 0, m_Zone.pnl.Width, m_Zone.pnl.Height))
-
                         ' Clearing the region makes the whole panel hit-testable and visible again
                         ' after the drag.
                         m_Zone.pnl.Region = Nothing
@@ -438,11 +431,11 @@ Friend Class ImageCrop
         Try
             ' The 2 px pen runs 1 px in from the edges, so the dashed border stays inside the
             ' panel.
-            Dim startPoint As New Point(0, 1 + 0)
-            Dim endPoint As New Point(m_Zone.pnl.Width - 1, 1 + 0)
+            Dim startPoint As New Point(0, 1)
+            Dim endPoint As New Point(m_Zone.pnl.Width - 1, 1)
             Dim hPoint As New Point(m_Zone.pnl.Width - 1, m_Zone.pnl.Height - 1)
             Dim sPoint As New Point(1, m_Zone.pnl.Height - 1)
-            Dim ssPoint As New Point(1, 1 + 0)
+            Dim ssPoint As New Point(1, 1)
             Dim curvePoints() As Point = New Point() {startPoint, endPoint, hPoint, sPoint, ssPoint}
 
             Dim pen As New Pen(Color.Red)
@@ -587,10 +580,6 @@ Friend Class ImageCrop
                 If m_Zone.pnl Is pn Then
                     m_Zone.pnl.BackColor = Color.FromArgb(100, m_Zone.pnl.BackColor.R, m_Zone.pnl.BackColor.G, m_Zone.pnl.BackColor.B)
 
-                    Dim gp As New Drawing2D.GraphicsPath
-
-                    gp.AddRectangle(New Rectangle(0, 0, m_Zone.pnl.Width, m_Zone.pnl.Height))
-
                     m_Zone.pnl.Region = Nothing
                 End If
             End If
@@ -647,7 +636,6 @@ Friend Class ImageCrop
                     My.Computer.FileSystem.DeleteFile(Application.StartupPath & "\CursorResize.cur")
                 End If
                 My.Computer.FileSystem.WriteAllBytes(Application.StartupPath & "\CursorResize.cur", My.Resources.CursorResize, False)
-                Dim dst As String = Application.StartupPath
                 xResizer.Cursor = New Cursor(LoadCursorFromFile(Application.StartupPath & "\CursorResize.cur"))
                 If My.Computer.FileSystem.FileExists(Application.StartupPath & "\CursorResize.cur") = True Then
                     My.Computer.FileSystem.DeleteFile(Application.StartupPath & "\CursorResize.cur")
