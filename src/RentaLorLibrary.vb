@@ -51,10 +51,8 @@ Public Class RentaLorLibrary
     Public Sub ShowScanIDWindow(ByVal sIdentifierNo As String, ByVal ImagesTable As DataTable)
 
         Dim sState As String = ""
-        Dim iStep As Integer = 1
         Dim frmScanID As RentaLor = Nothing
 
-        Dim bParantIDExistInVALNEVIKFolder As Boolean = False
         Try
 
             If FindWindow.InstanceRunning() Then
@@ -135,8 +133,6 @@ Public Class RentaLorLibrary
     ''' can add it to its error text.
     ''' </summary>
     Private Function CheckR7Data(ByVal sIdentifierNo As String, ByRef ImagesTable As DataTable, ByRef sAdditionalDescriptionError As String, ByRef sMemberNo As String) As Boolean
-        Dim bLoaded As Boolean
-
         Dim byte_array() As Byte
         Dim img As Image = Nothing
         Dim iStep As Integer = 1
@@ -179,18 +175,18 @@ Public Class RentaLorLibrary
                     sAdditionalDescriptionError = "Got row " + iStep.ToString + "."
                     WriteToLog("RentaLorLibrary::CheckRows", sAdditionalDescriptionError)
 
-                    If Not drLine("MemberNo").Equals(DBNull.Value) Then
+                    If Not drLine(FLD_R7_MEMBER_NO).Equals(DBNull.Value) Then
 
-                        sAdditionalDescriptionError = "MemberNo is '" + drLine("MemberNo").ToString + "'."
+                        sAdditionalDescriptionError = "MemberNo is '" + drLine(FLD_R7_MEMBER_NO).ToString + "'."
                         WriteToLog("RentaLorLibrary::CheckRows", sAdditionalDescriptionError)
                         ' The first non-null MemberNo wins. Later differing values are reported
                         ' and then ignored.
                         If sMemberNo = "" Then
-                            sMemberNo = CStr(drLine("MemberNo"))
+                            sMemberNo = CStr(drLine(FLD_R7_MEMBER_NO))
                         Else
-                            If sMemberNo <> CStr(drLine("MemberNo")) Then
+                            If sMemberNo <> CStr(drLine(FLD_R7_MEMBER_NO)) Then
                                 sAdditionalDescriptionError = "The MemberNo varies for different lines."
-                                ProcessError("RentaLorLibrary::CheckRows", New Exception(sAdditionalDescriptionError + " MemberNo:" + CStr(drLine("MemberNo"))))
+                                ProcessError("RentaLorLibrary::CheckRows", New Exception(sAdditionalDescriptionError + " MemberNo:" + CStr(drLine(FLD_R7_MEMBER_NO))))
                             End If
                         End If
 
@@ -330,22 +326,20 @@ Public Class RentaLorLibrary
     ''' placed, so none is added twice.
     ''' </summary>
     Friend Shared Function CreateListOfImages(ByRef frmScanID As RentaLor, ByRef ImagesTable As DataTable, ByVal sIdentifierNo As String, ByRef sMemberNo As String) As DataTable
-        Dim sImagesTableSorted As New DataTable
+        Dim dtSorted As New DataTable
         Dim bParentIDSelected As Boolean = False
-        Dim byte_array() As Byte = Nothing
-        Dim iStep As Integer = 0
         Dim iSteps As Integer = 1
         Dim sState As String = ""
         Dim colLocalIDAdded As New Collection
         Dim dsImagesFromLocalDB As DataSet
-        Dim bQryByCustomIdWasApplied As Boolean = False
+        Dim bR7CroppedAdded As Boolean = False
 
         ' The local set is looked up by the form's hashed SSN and the member number. Only
         ' Tables(0) is used.
         dsImagesFromLocalDB = frmScanID.DatabaseWrapper.LoadImages(frmScanID.HashedSSN, sMemberNo)
 
         'Prepare datatable for images
-        With sImagesTableSorted.Columns
+        With dtSorted.Columns
 
             .Add(FLD_LOCAL_ID)
             .Add(FLD_LOCAL_IDENTIFIER_NO)
@@ -390,7 +384,7 @@ Public Class RentaLorLibrary
                             'Get ParentID from local DB
                             If dsImagesFromLocalDB.Tables(0).Select("Parent_id is not NULL").Length > 0 Then
                                 Dim drLocal As DataRow = dsImagesFromLocalDB.Tables(0).Select("Parent_id is not NULL")(0)
-                                bParentIDSelected = InsertCroppedFromLocalDB(drLocal, sImagesTableSorted, dsImagesFromLocalDB, colLocalIDAdded)
+                                bParentIDSelected = InsertCroppedFromLocalDB(drLocal, dtSorted, dsImagesFromLocalDB, colLocalIDAdded)
 
                             End If
 
@@ -398,7 +392,7 @@ Public Class RentaLorLibrary
                             'Get ParentID from local DB
                             If dsImagesFromLocalDB.Tables(0).Select("Parent_id is not NULL").Length > 0 Then
                                 Dim drLocal As DataRow = dsImagesFromLocalDB.Tables(0).Select("Parent_id is not NULL")(0)
-                                bParentIDSelected = InsertCroppedFromLocalDB(drLocal, sImagesTableSorted, dsImagesFromLocalDB, colLocalIDAdded)
+                                bParentIDSelected = InsertCroppedFromLocalDB(drLocal, dtSorted, dsImagesFromLocalDB, colLocalIDAdded)
 
                             End If
                             ' The remote cropped image is used only when there is no local cropped
@@ -410,12 +404,12 @@ Public Class RentaLorLibrary
                                 sState = "Cropped image was added from R7 dataset."
                                 WriteToLog("RentaLorLibrary::SortImages", sState)
 
-                                With sImagesTableSorted.Rows
+                                With dtSorted.Rows
                                     ' IsLinkedToSSN becomes "1" for "TRUE" in any case or "1",
                                     ' otherwise "0". The final "1" marks the row as cropped.
                                     .Add(DBNull.Value, sIdentifierNo, DBNull.Value, drR7(FLD_R7_IMAGE), DBNull.Value, DBNull.Value, DBNull.Value, drR7(FLD_R7_DMSDOCID), DBNull.Value, DBNull.Value, IIf(UCase(drR7(FLD_R7_ISLINKED).ToString) = "TRUE" Or drR7(FLD_R7_ISLINKED).ToString = "1", "1", "0"), DBNull.Value, drR7(FLD_LOCAL_MEMBER_NO), DBNull.Value, drR7(FLD_R7_CDPXMLFILENAME), "1")
                                 End With
-                                bQryByCustomIdWasApplied = True
+                                bR7CroppedAdded = True
 
                             End If
                         End If
@@ -433,15 +427,15 @@ Public Class RentaLorLibrary
                             'Get ParentID from local DB
                             If dsImagesFromLocalDB.Tables(0).Select("Parent_id is not NULL").Length > 0 Then
                                 Dim drParentLocal As DataRow = dsImagesFromLocalDB.Tables(0).Select("Parent_id is not NULL")(0)
-                                bParentIDSelected = InsertCroppedFromLocalDB(drParentLocal, sImagesTableSorted, dsImagesFromLocalDB, colLocalIDAdded)
+                                bParentIDSelected = InsertCroppedFromLocalDB(drParentLocal, dtSorted, dsImagesFromLocalDB, colLocalIDAdded)
 
                             End If
                             ' The local cropped pair may already hold this original.
                             If Not IsAdded(drLocal(FLD_LOCAL_ID).ToString, colLocalIDAdded) Then
-                                With sImagesTableSorted.Rows
+                                With dtSorted.Rows
                                     .Add(drLocal(FLD_LOCAL_ID), drLocal(FLD_LOCAL_IDENTIFIER_NO), drLocal(FLD_LOCAL_ID_NO), drLocal(FLD_LOCAL_ID_PIC), drLocal(FLD_LOCAL_PARENT_ID), drLocal(FLD_LOCAL_DATESEND), drLocal(FLD_LOCAL_DATECONFIRM), drLocal(FLD_LOCAL_REMOTEID), drLocal(FLD_LOCAL_RESENDCOUNT), drLocal(FLD_LOCAL_DATESCANNED), drLocal(FLD_LOCAL_ISLINKED), drLocal(FLD_LOCAL_REMOVED), drLocal(FLD_LOCAL_MEMBER_NO), drLocal(FLD_LOCAL_EXTERNAL2), "", "0")
                                 End With
-                                colLocalIDAdded.Add(drLocal("MemberNo").ToString, drLocal(FLD_LOCAL_ID).ToString)
+                                colLocalIDAdded.Add(drLocal(FLD_LOCAL_MEMBER_NO).ToString, drLocal(FLD_LOCAL_ID).ToString)
                             End If
                         Else
                             sState = "Cropped Image and Parent ID will be selected from local database."
@@ -449,7 +443,7 @@ Public Class RentaLorLibrary
 
                             ' A local copy with Parent_id is the local cropped image, so it is
                             ' inserted together with its original.
-                            bParentIDSelected = InsertCroppedFromLocalDB(drLocal, sImagesTableSorted, dsImagesFromLocalDB, colLocalIDAdded)
+                            bParentIDSelected = InsertCroppedFromLocalDB(drLocal, dtSorted, dsImagesFromLocalDB, colLocalIDAdded)
 
 
                         End If
@@ -462,9 +456,9 @@ Public Class RentaLorLibrary
 
                     ' Before the first ordinary image is added, a local cropped pair is placed if
                     ' nothing cropped has been placed yet, so the cropped image stays at the top.
-                    If Not bParentIDSelected And Not bQryByCustomIdWasApplied And dsImagesFromLocalDB.Tables(0).Select("Parent_id is not NULL").Length > 0 Then
+                    If Not bParentIDSelected And Not bR7CroppedAdded And dsImagesFromLocalDB.Tables(0).Select("Parent_id is not NULL").Length > 0 Then
                         Dim drLocal As DataRow = dsImagesFromLocalDB.Tables(0).Select("Parent_id is not NULL")(0)
-                        bParentIDSelected = InsertCroppedFromLocalDB(drLocal, sImagesTableSorted, dsImagesFromLocalDB, colLocalIDAdded)
+                        bParentIDSelected = InsertCroppedFromLocalDB(drLocal, dtSorted, dsImagesFromLocalDB, colLocalIDAdded)
                     End If
 
                     If dsImagesFromLocalDB.Tables(0).Select("RemoteID='" + drR7(FLD_R7_DMSDOCID).ToString + "'").Length = 0 Then
@@ -479,7 +473,7 @@ Public Class RentaLorLibrary
                                 ' not added here. AddIDFromLocalDataset appends that local row
                                 ' later.
                                 If Not IsExistInLocalDataset(dsImagesFromLocalDB, drR7(FLD_R7_CDPXMLFILENAME).ToString) Then
-                                    With sImagesTableSorted.Rows
+                                    With dtSorted.Rows
                                         .Add(DBNull.Value, sIdentifierNo, DBNull.Value, drR7(FLD_R7_IMAGE), DBNull.Value, DBNull.Value, DBNull.Value, drR7(FLD_R7_DMSDOCID), DBNull.Value, DBNull.Value, IIf(UCase(drR7(FLD_R7_ISLINKED).ToString) = "TRUE" Or drR7(FLD_R7_ISLINKED).ToString = "1", "1", "0"), DBNull.Value, drR7(FLD_LOCAL_MEMBER_NO), DBNull.Value, drR7(FLD_R7_CDPXMLFILENAME), "0")
                                     End With
                                     sState = "Image " + drR7(FLD_R7_DMSDOCID).ToString + " was added from R7 dataset."
@@ -508,10 +502,10 @@ Public Class RentaLorLibrary
 
                         ' The local row may already have been placed as part of a cropped pair.
                         If Not IsAdded(drLocal(FLD_LOCAL_ID).ToString, colLocalIDAdded) Then
-                            With sImagesTableSorted.Rows
+                            With dtSorted.Rows
                                 .Add(drLocal(FLD_LOCAL_ID), drLocal(FLD_LOCAL_IDENTIFIER_NO), drLocal(FLD_LOCAL_ID_NO), drLocal(FLD_LOCAL_ID_PIC), drLocal(FLD_LOCAL_PARENT_ID), drLocal(FLD_LOCAL_DATESEND), drLocal(FLD_LOCAL_DATECONFIRM), drLocal(FLD_LOCAL_REMOTEID), drLocal(FLD_LOCAL_RESENDCOUNT), drLocal(FLD_LOCAL_DATESCANNED), drLocal(FLD_LOCAL_ISLINKED), drLocal(FLD_LOCAL_REMOVED), drLocal(FLD_LOCAL_MEMBER_NO), drLocal(FLD_LOCAL_EXTERNAL2), "", "0")
                             End With
-                            colLocalIDAdded.Add(drLocal("MemberNo").ToString, drLocal(FLD_LOCAL_ID).ToString)
+                            colLocalIDAdded.Add(drLocal(FLD_LOCAL_MEMBER_NO).ToString, drLocal(FLD_LOCAL_ID).ToString)
                             sState = "Image " + drR7(FLD_R7_DMSDOCID).ToString + " has been added from local database."
                             WriteToLog("RentaLorLibrary::SortImages", sState)
 
@@ -529,8 +523,8 @@ Public Class RentaLorLibrary
         End If
 
         ' Runs even when ImagesTable is Nothing, so local images alone still fill the window.
-        AddIDFromLocalDataset(colLocalIDAdded, dsImagesFromLocalDB, sImagesTableSorted, bParentIDSelected, sMemberNo)
-        Return sImagesTableSorted
+        AddIDFromLocalDataset(colLocalIDAdded, dsImagesFromLocalDB, dtSorted, bParentIDSelected, sMemberNo)
+        Return dtSorted
 
     End Function
 
@@ -648,7 +642,7 @@ Public Class RentaLorLibrary
                 End With
 
 
-                colLocalIDAdded.Add(drLocal("MemberNo").ToString, drLocal(FLD_LOCAL_ID).ToString)
+                colLocalIDAdded.Add(drLocal(FLD_LOCAL_MEMBER_NO).ToString, drLocal(FLD_LOCAL_ID).ToString)
             End If
 
 
