@@ -1,4 +1,4 @@
-''' <summary>Jobs 4 and 8 to 14: browsing, adding, rotating, the face, linking, saving, removing and exit.</summary>
+''' <summary>Browsing, adding, rotating, the face, linking, saving, removing and exit.</summary>
 <Collection("Program")>
 Public Class ImageTests
     Private ReadOnly m_Client As TellerClient

@@ -1,4 +1,4 @@
-''' <summary>Job 16: the document system's call, and the rules it rests on.</summary>
+''' <summary>The document system's call, and the rules it rests on.</summary>
 <Collection("Program")>
 Public Class LibraryTests
     Private ReadOnly m_Client As TellerClient

@@ -1,4 +1,4 @@
-''' <summary>Jobs 1 to 3, 14 and 15: start, looking up a person, member number, exit and log.</summary>
+''' <summary>Start, looking up a person, member number, exit and log.</summary>
 <Collection("Program")>
 Public Class ProgramTests
     Private ReadOnly m_Client As TellerClient

@@ -1,4 +1,4 @@
-''' <summary>Jobs 5 to 7: scanning through the scanner library and STX stand-ins.</summary>
+''' <summary>Scanning through the scanner library and STX stand-ins.</summary>
 <Collection("Program")>
 Public Class ScanTests
     Private ReadOnly m_Client As TellerClient
