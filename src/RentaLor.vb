@@ -209,7 +209,7 @@ Friend Class RentaLor
                     ' Reads Default Scan Button from ini file
                     My.Settings.DefaultScanButton = CInt(INI.GetString("ScanID", "DefaultScanButton", "0"))
 
-                    If INI.GetString("Scanners", "IDDuplex", CStr(0)) = CStr(1) Then
+                    If INI.GetString("Scanners", "IDDuplex", "0") = "1" Then
                         My.Settings.IsDuplex = True
                     Else
                         My.Settings.IsDuplex = False
@@ -272,7 +272,7 @@ Friend Class RentaLor
                 INI.WriteString("ScanID", "CropingProperties", My.Settings.CropingProperties.X.ToString() + ", " + My.Settings.CropingProperties.Y.ToString() + ", " + My.Settings.CropingProperties.Width.ToString() + ", " + My.Settings.CropingProperties.Height.ToString())
                 INI.WriteString("ScanID", "ScanRegion", My.Settings.ScanRegion.X.ToString() + ", " + My.Settings.ScanRegion.Y.ToString() + ", " + My.Settings.ScanRegion.Width.ToString() + ", " + My.Settings.ScanRegion.Height.ToString())
                 INI.WriteString("ScanID", "IsScanColor", My.Settings.IsScanColor.ToString())
-                INI.WriteString("ScanID", "ErrorLogFileName", My.Settings.ErrorLogFileName.ToString())
+                INI.WriteString("ScanID", "ErrorLogFileName", My.Settings.ErrorLogFileName)
                 INI.WriteString("ScanID", "DefaultScanButton", My.Settings.DefaultScanButton.ToString())
                 INI.WriteString("ScanID", "Top", Me.Top.ToString())
                 INI.WriteString("ScanID", "Left", Me.Left.ToString())
@@ -643,7 +643,7 @@ Friend Class RentaLor
     Private Function CheckMemberNo() As Boolean
         Try
             ' Checks if member number is empty
-            If (tbMemberNo.Text = Trim("")) Then
+            If (tbMemberNo.Text = "") Then
                 epValidator.SetError(tbMemberNo, "Member number has to be filled in.")
                 tbMemberNo.BackColor = Color.White
                 tbMemberNo.Enabled = True
